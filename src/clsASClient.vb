@@ -278,7 +278,7 @@ Public Class clsASClient
         Get
             Try
 
-                Dim cmd As clsCommand = AddCommand(sServer + ":VOXSENSITIVITY(" + sCardid + "," + sChannelId + ")?")
+                Dim cmd As clsCommand = AddCommand(sServer + ":GETVOXSENSITIVITY(" + sCardid + "," + sChannelId + ")?")
 
                 If cmd IsNot Nothing Then
                     cmd.WaitHandle.WaitOne(2000, False)
@@ -2144,8 +2144,8 @@ SKP:
                         sr = "RESETMSPTIME"
                     ElseIf scommand.Contains("REALIGHNTIME(") Then
                         sr = "REALIGHNTIME"
-                    ElseIf scommand.Contains("OUSBWATCHER(") Then
-                        sr = "OUSBWATCHER"
+                    ElseIf scommand.Contains("USBWATCHER(") Then
+                        sr = "USBWATCHER"
                     ElseIf scommand.Contains("USERDTMF(") Then
                         sr = "USERDTMF"
                     ElseIf scommand.Contains("ALLCHANNELSSTATUS(") Then
