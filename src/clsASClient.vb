@@ -1774,16 +1774,23 @@ SKP:
                 End If
                 ' Peek, write, then Dequeue: a command leaves the queue only after its bytes were
                 ' written. If Write throws, this returns with the command still at the head.
-                st = m_qCommand.Peek()
+                ' m_mutexCommand is held from Peek to Dequeue, so the login's ClearCommands and
+                ' SendCommand in DecodeMsg cannot slip in between and have their line dequeued unsent.
+                m_mutexCommand.WaitOne()
+                Try
+                    st = m_qCommand.Peek()
 
-                ' Code page 1256 is single-byte, so data.Length equals the character count, and
-                ' that is what nSentBytes adds.
-                data = System.Text.Encoding.GetEncoding(1256).GetBytes(st)
-                stream.Write(data, 0, data.Length)
+                    ' Code page 1256 is single-byte, so data.Length equals the character count, and
+                    ' that is what nSentBytes adds.
+                    data = System.Text.Encoding.GetEncoding(1256).GetBytes(st)
+                    stream.Write(data, 0, data.Length)
 
-                st = st.Replace("<PASSWORD>", "[****]")
+                    st = st.Replace("<PASSWORD>", "[****]")
 
-                m_qCommand.Dequeue()
+                    m_qCommand.Dequeue()
+                Finally
+                    m_mutexCommand.ReleaseMutex()
+                End Try
                 Interlocked.Add(m_nSentBytes, data.Length)
 
 
