@@ -173,7 +173,6 @@ Public Class ArchiveServer
     Private Sub Serve(ByVal c As Client)
         Dim buffer As String = ""
         Dim data(1023) As Byte
-        Dim password As String = Nothing
         Send(c, "*Please Enter your UserName")
         Try
             Do
