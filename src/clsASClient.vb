@@ -152,7 +152,7 @@ Public Class clsASClient
 
     Public Property EnableMsg() As Boolean
         Get
-            Return m_trConnect.IsAlive
+            Return m_trMsg.IsAlive
         End Get
 
         Set(ByVal value As Boolean)
@@ -1098,6 +1098,11 @@ SKP:
         If st.Length < 4 Then
             Exit Sub
         End If
+        ' A four-field frame carries no text: an empty st(4) stands in for it.
+        If st.Length = 4 Then
+            ReDim Preserve st(4)
+            st(4) = ""
+        End If
 
         ' Only a tag of exactly "ARCHIVESERVER" takes this branch. Every other tag, including the
         ' untagged "Archive Server", goes to PackTHW.
@@ -1115,9 +1120,8 @@ SKP:
 
             Return
 SKP:
-            ' The channel name always comes from st(0)/st(1). The card and channel numbers raised
-            ' come from st(0)/st(1) when there are more than 6 fields, and from st(2)/st(3)
-            ' otherwise.
+            ' The channel name and the card and channel numbers raised always come from st(0)/st(1);
+            ' st(2) holds the type name.
             Dim sAChannel As String = GetChannelName(st(0), st(1))
 
             If st.Length > 5 Then
@@ -1146,11 +1150,11 @@ SKP:
                     st(4) = st(4).Replace(Chr(13), "")
                     If st(4).Length > 0 Then
 
-                        m_parent.RaiseOnEvent(Et, Server, CShort(st(2)), CShort(st(3)), sAChannel, st(4), "", "")
+                        m_parent.RaiseOnEvent(Et, Server, CShort(st(0)), CShort(st(1)), sAChannel, st(4), "", "")
 
 
                     Else
-                        m_parent.RaiseOnEvent(Et, Server, CShort(st(2)), CShort(st(3)), sAChannel, st(4), st(5), "")
+                        m_parent.RaiseOnEvent(Et, Server, CShort(st(0)), CShort(st(1)), sAChannel, st(4), st(5), "")
 
 
                     End If
@@ -1158,7 +1162,7 @@ SKP:
 
             Else
                 If st.Length > 3 Then
-                    m_parent.RaiseOnEvent(Et, Server, CShort(st(2)), CShort(st(3)), sAChannel, st(4), st(4), "")
+                    m_parent.RaiseOnEvent(Et, Server, CShort(st(0)), CShort(st(1)), sAChannel, st(4), st(4), "")
                 End If
             End If
 
@@ -1714,6 +1718,7 @@ SKP:
     Public Function Connect(ByVal sServer As String) As String
 
         Try
+            m_sServer = sServer
             m_parent.Retry = True
             EnableConnection = True
             EnableMsg = True

@@ -10,7 +10,7 @@ Public Class frmReconnect
     End Sub
 
     Private Sub btnCancelConnection_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancelConnection.Click
-        If MsgBox("Are you sure you want to disconnect completely from " & m_Server, MsgBoxStyle.Critical + MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.No Then
+        If MsgBox("Are you sure you want to disconnect completely from " & m_Server, MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.No Then
             Exit Sub
         End If
         ' Only a Yes answer reaches here and clears Retry.

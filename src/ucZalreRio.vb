@@ -223,7 +223,7 @@ Public Class ucZalreRio
                 Throw New Exception(sRet)
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
 

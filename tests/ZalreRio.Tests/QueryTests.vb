@@ -38,6 +38,7 @@ Public Class QueryTests
     Public Sub VoxSensitivityAndUsbWatcherRepliesAreMatched()
         Using h As New Host()
             h.Control.SetVoxSensitivity("REC1", "2", "1", "7", "6")
+            Assert.Contains("ERROR", Assert.Throws(Of Exception)(Sub() h.Control.SetVoxSensitivity("REC1", "9", "1", "7", "6")).Message)
             Assert.Equal("GETVOXSENSITIVITY(2,1):AVG 6,SENSITIVITY 7", h.Control.GetVoxSensitivity("REC1", "2", "1"))
             Assert.Equal("USBWATCHER:0 SUCCESS", h.Control.UsbWatcher("REC1", "0"))
         End Using
