@@ -1786,8 +1786,10 @@ SKP:
                     st = m_qCommand.Peek()
 
                     ' Code page 1256 is single-byte, so data.Length equals the character count, and
-                    ' that is what nSentBytes adds.
+                    ' that is what nSentBytes adds, before the write, so a login's counter reset on
+                    ' the welcome notice always comes after the password line is counted.
                     data = System.Text.Encoding.GetEncoding(1256).GetBytes(st)
+                    Interlocked.Add(m_nSentBytes, data.Length)
                     stream.Write(data, 0, data.Length)
 
                     st = st.Replace("<PASSWORD>", "[****]")
@@ -1796,7 +1798,6 @@ SKP:
                 Finally
                     m_mutexCommand.ReleaseMutex()
                 End Try
-                Interlocked.Add(m_nSentBytes, data.Length)
 
 
             Catch ex As Exception
