@@ -24,7 +24,7 @@ Public Class clsASClient
     Private m_sMsg As String = ""
 
     'Received Bytes
-    Private m_nResBytes As Long = 0
+    Private m_nReceivedBytes As Long = 0
 
     'Sent Bytes
     Private m_nSentBytes As Long = 0
@@ -87,7 +87,7 @@ Public Class clsASClient
 
     Public ReadOnly Property nReceivedBytes() As Long
         Get
-            Return m_nResBytes
+            Return m_nReceivedBytes
         End Get
     End Property
 
@@ -722,7 +722,7 @@ Public Class clsASClient
                         Exit While
                     End If
 
-                    Interlocked.Add(m_nResBytes, bytes)
+                    Interlocked.Add(m_nReceivedBytes, bytes)
 
                     ' Code page 1256 is single-byte, so each chunk decodes on its own and no
                     ' character is cut at the buffer boundary.
@@ -776,7 +776,8 @@ Public Class clsASClient
         End If
 
         ' Exact, case-sensitive match on the trimmed name. Anything not listed is Unknown, and
-        ' PackEvent and PackTHW drop it, except for the ConnectionChange handling in PackTHW.
+        ' PackEvent and PackRecorderEvent drop it, except for the ConnectionChange handling in
+        ' PackRecorderEvent.
         Select Case sT1
             Case "DOWNLOADTMS"
                 Return EventType.DownloadTMS
@@ -974,14 +975,14 @@ Public Class clsASClient
 
     End Function
 
-    Private Sub PackTHW(ByVal s As String, ByVal st() As String, ByVal sRServer As String)
+    Private Sub PackRecorderEvent(ByVal s As String, ByVal st() As String, ByVal sRServer As String)
 
         ' Here the type name is in st(0), where archive events in PackEvent carry it in st(2).
         Dim Et As EventType = GetEventType(st(0), st(4))
 
         ' A detach is card-level: only the card number is sent and the channel is -1. A
-        ' non-numeric st(2) throws out of PackTHW and DecodeMsg drops the frame. A failure inside
-        ' the raise falls through to the generic path below.
+        ' non-numeric st(2) throws out of PackRecorderEvent and DecodeMsg drops the frame. A
+        ' failure inside the raise falls through to the generic path below.
         If Et = EventType.DetachCard Then
             Dim c As Integer = CInt(st(2))
 
@@ -1105,7 +1106,7 @@ SKP:
         End If
 
         ' Only a tag of exactly "ARCHIVESERVER" takes this branch. Every other tag, including the
-        ' untagged "Archive Server", goes to PackTHW.
+        ' untagged "Archive Server", goes to PackRecorderEvent.
         If sServer = "ARCHIVESERVER" Then
             Dim Et As EventType = GetEventType(st(2), st(3))
 
@@ -1168,7 +1169,7 @@ SKP:
 
         Else
 
-            PackTHW(s, st, sServer)
+            PackRecorderEvent(s, st, sServer)
 
         End If
 
@@ -1356,7 +1357,7 @@ SKP:
                 ' "**" marks a pushed event and a single "*" marks a server notice. The "**" test
                 ' must come first, since every "**" frame also starts with "*".
                 If st.StartsWith("**") Then
-                Label:
+                PackEventFrame:
                     st = st.Remove(0, 2)
                     st = st.Replace("***", "")
                     mt = enmMsgType.Event
@@ -1381,7 +1382,7 @@ SKP:
                         m_dstarttime = Now()
                         ' Adding the negated current value brings each counter back to zero
                         ' through the same Interlocked calls the reader and command threads use.
-                        Interlocked.Add(m_nResBytes, -m_nResBytes)
+                        Interlocked.Add(m_nReceivedBytes, -m_nReceivedBytes)
                         Interlocked.Add(m_nSentBytes, -m_nSentBytes)
 
                     ElseIf st.Contains(cReconnectMsg) Or st.Contains(cResetMsg) Then
@@ -1393,12 +1394,12 @@ SKP:
                     mt = enmMsgType.Comment
                 ElseIf Not sServer.Contains("<") Then
                     ' The event marker is not at the start: everything before the first "*" is cut
-                    ' and the frame is handled as an event through Label.
+                    ' and the frame is handled as an event through PackEventFrame.
                     If st.Contains("**") Then
                         il = st.IndexOf("*")
 
                         st = st.Remove(0, il)
-                        GoTo Label
+                        GoTo PackEventFrame
                     Else
 
 

@@ -2,7 +2,7 @@
 ' server, which commands recorder machines and is not to be had here: it keeps a few virtual
 ' recorders in memory, on the loopback address and port 2022, and speaks only as much of the
 ' protocol as the client's own code reads (the login in DecodeMsg, the reply keywords in
-' clsCommandsMgr, the frame forms in GetServer, PackAnswer, PackEvent and PackTHW).
+' clsCommandsMgr, the frame forms in GetServer, PackAnswer, PackEvent and PackRecorderEvent).
 ' Every frame it sends ends with "." and carries "$" for any "." inside; text is code page 1256.
 Imports System.Net
 Imports System.Net.Sockets
