@@ -458,9 +458,7 @@ Public Class clsASClient
 
 
             Try
-                Dim cmd As clsCommand = Nothing
-
-                cmd = AddCommand(sServer + ":ONLINEINFO(" + sCardid + "," + sChannelId + ")?")
+                Dim cmd As clsCommand = AddCommand(sServer + ":ONLINEINFO(" + sCardid + "," + sChannelId + ")?")
 
                 If cmd IsNot Nothing Then
                     cmd.WaitHandle.WaitOne(2000, True)
@@ -637,9 +635,7 @@ Public Class clsASClient
     Public ReadOnly Property SetSaveMode(ByVal sServer As String, ByVal sCardid As String, ByVal sChannelId As String, ByVal sMode As String) As String
         Get
             Try
-                Dim cmd As clsCommand = Nothing
-
-                cmd = AddCommand(sServer + ":SAVEMODE(" + sCardid + "," + sChannelId + "," + sMode + ")!")
+                Dim cmd As clsCommand = AddCommand(sServer + ":SAVEMODE(" + sCardid + "," + sChannelId + "," + sMode + ")!")
 
                 If cmd IsNot Nothing Then
                     cmd.WaitHandle.WaitOne(2000, True)
@@ -658,9 +654,7 @@ Public Class clsASClient
     Public ReadOnly Property ServersStatus() As String
         Get
             Try
-                Dim cmd As clsCommand = Nothing
-
-                cmd = AddCommand("SERVERSSTATUS?")
+                Dim cmd As clsCommand = AddCommand("SERVERSSTATUS?")
 
                 If cmd IsNot Nothing Then
                     cmd.WaitHandle.WaitOne(2000, True)
@@ -801,7 +795,7 @@ Public Class clsASClient
                 Return EventType.DownloadFirmware
 
             Case "USERDTMF"
-                Return (EventType.UserDTMF)
+                Return EventType.UserDTMF
 
             Case "HOOKLEVELCHANGED"
                 Return EventType.HookLevelChanged
@@ -961,16 +955,10 @@ Public Class clsASClient
 
             End Try
 
-            Dim sC As String = nC.ToString
-
-            Dim sret As String = "Card " + sC + " Channel " + ch.Replace(" ", "")
-            Return sret
+            Return "Card " + nC.ToString + " Channel " + ch.Replace(" ", "")
 
         Catch ex As Exception
-            Dim sNin As String
-
-            sNin = "Card " + c + " Channel " + ch
-            Return sNin
+            Return "Card " + c + " Channel " + ch
         End Try
 
     End Function
@@ -1176,10 +1164,7 @@ SKP:
     End Sub
 
     Private Sub MyNormalize(ByRef smsg As String)
-        Dim j As Integer = -1
-
-
-        j = smsg.IndexOf(vbNullChar)
+        Dim j As Integer = smsg.IndexOf(vbNullChar)
 
         While j = 0 And smsg.Length > 0
 
@@ -1312,12 +1297,6 @@ SKP:
         'Concate MSG 
         m_sMsg += sM
 
-        st = ""
-
-        j = -1
-
-        sServer = ""
-        bOut = True
         ' Frames end with "." and a read can stop mid-frame. So only the pieces before the last
         ' "." are handled here, and the tail stays in m_sMsg for the next chunk. Example: buffer
         ' "A.B.C" handles "A" and "B" and keeps "C". Any text matched below must therefore not
@@ -1872,9 +1851,7 @@ SKP:
     ''' </summary>
     Private Function AddCommand(ByVal sS As String) As clsCommand
 
-        Dim cmd As clsCommand = Nothing
-
-        cmd = m_CommandMgr.AddCommand(sS)
+        Dim cmd As clsCommand = m_CommandMgr.AddCommand(sS)
         m_mutexCommand.WaitOne()
         m_qCommand.Enqueue(sS + vbCr)
         m_evtCommand.Set()
@@ -2031,7 +2008,7 @@ SKP:
             End If
 
             Dim s As String = ""
-            Dim sp() As String = scommand.Split(New Char() {CChar(":")}, 2, StringSplitOptions.RemoveEmptyEntries)
+            Dim sp() As String = scommand.Split(New Char() {":"c}, 2, StringSplitOptions.RemoveEmptyEntries)
             Dim sl, sr As String
 
             sl = UCase(Trim(scommand)).Replace(" ", "")
@@ -2387,7 +2364,7 @@ Again:
         ''' </summary>
         Public ReadOnly Property Answered() As Boolean
             Get
-                Return IIf(m_sAnswer = NoAnswer, False, True)
+                Return m_sAnswer <> NoAnswer
             End Get
         End Property
 

@@ -29,7 +29,7 @@ Public Class frmReconnect
             Me.Close()
         End If
         ' Shows 20 on the first tick, counting down to 0 on the 21st.
-        Me.lblfixed.Text = " Reconnect to NorvivexCentralizer on this server After " & (20 + 1 - CDbl(m_icount.ToString)) & " seconds... "
+        Me.lblfixed.Text = " Reconnect to NorvivexCentralizer on this server After " & (20 + 1 - m_icount) & " seconds... "
     End Sub
 
     Private Sub frmReconnect_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
