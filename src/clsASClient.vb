@@ -469,7 +469,7 @@ Public Class clsASClient
                         Try
 
                             Dim sparr() As String
-                            Dim sp() As String = str.Split(New Char() {Chr(13)})
+                            Dim sp() As String = str.Split(New Char() {vbCr})
                             sparr = sp(12).Split(New Char() {":"c})
 
                             Dim sRef As String = sparr(1)
@@ -1026,8 +1026,8 @@ SKP:
                 End If
             Else
 
-                st(4) = st(4).Replace(Chr(10), "")
-                st(4) = st(4).Replace(Chr(13), "")
+                st(4) = st(4).Replace(vbLf, "")
+                st(4) = st(4).Replace(vbCr, "")
                 If st(4).Length > 0 Then
                     m_parent.RaiseOnEvent(Et, sRServer, CShort(st(2)), CShort(st(3)), sAChannel, st(4), st(4), "")
                 Else
@@ -1135,8 +1135,8 @@ SKP:
                     End If
                 Else
 
-                    st(4) = st(4).Replace(Chr(10), "")
-                    st(4) = st(4).Replace(Chr(13), "")
+                    st(4) = st(4).Replace(vbLf, "")
+                    st(4) = st(4).Replace(vbCr, "")
                     If st(4).Length > 0 Then
 
                         m_parent.RaiseOnEvent(Et, Server, CShort(st(0)), CShort(st(1)), sAChannel, st(4), "", "")
@@ -1168,7 +1168,7 @@ SKP:
 
         While j = 0 And smsg.Length > 0
 
-            If smsg(j) = Chr(10) Or smsg(j) = Chr(13) Then
+            If smsg(j) = vbLf Or smsg(j) = vbCr Then
                 smsg = smsg.Remove(j, 1)
             Else
                 Exit Sub
@@ -1187,7 +1187,7 @@ SKP:
             m_CommandMgr.Answer(sServer, s)
 
             If s.Contains("CARDS:") Then
-                m_parent.RaiseOnEvent(EventType.RefreshServerState, sServer, -1, -1, "", s.Replace("CARDS:", "").Replace(Chr(10), ""), "", "")
+                m_parent.RaiseOnEvent(EventType.RefreshServerState, sServer, -1, -1, "", s.Replace("CARDS:", "").Replace(vbLf, ""), "", "")
 
             ElseIf s.Contains("Archive Server RECORDS SERVERS STATUS") Then
                 Try
@@ -1196,7 +1196,7 @@ SKP:
                     Dim sa As String
                     ' Upper-cased first, so the header and "CONNECTED" tests ignore case and the
                     ' server names raised are upper case.
-                    sarr = s.ToUpper.Replace("ARCHIVE SERVER RECORDS SERVERS STATUS:", "").Replace(Chr(10), "").Split(New Char() {Chr(13)})
+                    sarr = s.ToUpper.Replace("ARCHIVE SERVER RECORDS SERVERS STATUS:", "").Replace(vbLf, "").Split(New Char() {vbCr})
 
                     For i As Integer = 0 To sarr.Length - 1
                         If sarr(i).Length > 2 Then
@@ -1311,7 +1311,7 @@ SKP:
 
                 ' Strips spaces, CR and LF left over from the previous frame's terminator, but
                 ' always keeps at least one character.
-                While st.Length > 1 AndAlso (st.Chars(0) = " "c OrElse st.Chars(0) = Chr(10) OrElse st.Chars(0) = Chr(13))
+                While st.Length > 1 AndAlso (st.Chars(0) = " "c OrElse st.Chars(0) = vbLf OrElse st.Chars(0) = vbCr)
                     st = st.Substring(1, st.Length - 1)
                 End While
 
@@ -2032,7 +2032,7 @@ SKP:
             End If
 
             sr = ""
-            sl = sl.Replace(Chr(10), "").Replace(Chr(13), "")
+            sl = sl.Replace(vbLf, "").Replace(vbCr, "")
             Select Case sl
 
                 Case "TIME?"
